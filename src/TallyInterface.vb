@@ -509,13 +509,13 @@ Public Class TallyInterface
                 Case LedgerFilterTypes.Bank
                     TallyFilter = "BankFilter"
 
-                Case LedgerFilterTypes.BankCash
+                Case LedgerFilterTypes.CashBank
                     TallyFilter = "CashBankFilter"
 
-                Case LedgerFilterTypes.Customer
+                Case LedgerFilterTypes.Debtors
                     TallyFilter = "DebtorFilter"
 
-                Case LedgerFilterTypes.Supplier
+                Case LedgerFilterTypes.Creditors
                     TallyFilter = "CreditorFilter"
 
                 Case LedgerFilterTypes.Expense
@@ -639,7 +639,7 @@ Public Class TallyInterface
             For Each Voucher As Voucher In VoucherList
                 With Voucher
 
-                    ' GetVoucherTypeName returns "" only for ReceiptNote, so only that type falls
+                    ' GetVoucherTypeName returns "" only for Other, so only that type falls
                     ' back to the caller's VoucherTypeName text. Unknown enum values come back as
                     ' "Sales" and never reach the fallback.
                     Dim VoucherTypeName As String = GetVoucherTypeName(.VoucherType)
@@ -908,8 +908,9 @@ Public Class TallyInterface
                 Else
                     xmlDoc.LoadXml(sResponse)
                     ' Each voucher needs a REMOTEID attribute and DATE, VOUCHERNUMBER, REFERENCE,
-                    ' NARRATION, GUID and ISCANCELLED children. If any is missing, the Catch below
-                    ' returns only the vouchers parsed before it.
+                    ' NARRATION, GUID and ISCANCELLED children, and with VoucherDetails also the
+                    ' fields read below. If any is missing, the Catch below returns only the vouchers
+                    ' parsed before it.
                     For Each VoucherNode As XmlNode In xmlDoc.SelectNodes("ENVELOPE/BODY/DATA/TALLYMESSAGE/VOUCHER")
                         Dim Voucher As New Voucher
                         Voucher.RemoteId = VoucherNode.Attributes("REMOTEID").InnerText
@@ -923,6 +924,22 @@ Public Class TallyInterface
                         Voucher.GUID = VoucherNode.SelectSingleNode("GUID").InnerText
                         ' Only the exact text "Yes" marks a voucher as cancelled.
                         Voucher.IsCancelled = IIf(VoucherNode.SelectSingleNode("ISCANCELLED").InnerText = "Yes", True, False)
+                        If VoucherDetails Then
+                            Voucher.VoucherTypeName = VoucherNode.SelectSingleNode("VOUCHERTYPENAME").InnerText
+                            Voucher.PartyName = VoucherNode.SelectSingleNode("PARTYLEDGERNAME").InnerText
+                            ' CreateVoucher's sign rule read backwards: ISDEEMEDPOSITIVE Yes is a debit
+                            ' sent as a negative AMOUNT, No a credit sent as a positive one.
+                            For Each EntryNode As XmlNode In VoucherNode.SelectNodes("LEDGERENTRIES.LIST")
+                                Dim VoucherItem As New VoucherItem
+                                VoucherItem.LedgerName = EntryNode.SelectSingleNode("LEDGERNAME").InnerText
+                                VoucherItem.IsDeemedPositive = (EntryNode.SelectSingleNode("ISDEEMEDPOSITIVE").InnerText = "Yes")
+                                VoucherItem.AmountType = IIf(VoucherItem.IsDeemedPositive, AmountType.Debit, AmountType.Credit)
+                                VoucherItem.Amount = Val(EntryNode.SelectSingleNode("AMOUNT").InnerText) * IIf(VoucherItem.IsDeemedPositive, -1, 1)
+                                VoucherItem.IsPartyLedger = (EntryNode.SelectSingleNode("ISPARTYLEDGER").InnerText = "Yes")
+                                VoucherItem.Narration = EntryNode.SelectSingleNode("NARRATION").InnerText
+                                Voucher.VoucherItems.Add(VoucherItem)
+                            Next
+                        End If
                         ResultVouchers.Add(Voucher)
                     Next
                 End If
@@ -990,7 +1007,7 @@ Public Class TallyInterface
                 Return "Receipt"
             Case VoucherTypes.Sales
                 Return "Sales"
-            Case VoucherTypes.ReceiptNote
+            Case VoucherTypes.Other
                 Return ""
             Case Else
                 Return "Sales"
