@@ -127,8 +127,8 @@ Public Class TallyXmlServer
     Private Function Handle(body As String) As XElement
         If body.Trim() = "" Then Return <RESPONSE>Tally XML server stand-in is running</RESPONSE>
         Dim doc = XDocument.Parse(body)
-        Dim request = doc...<TALLYREQUEST>.Value.Trim().ToUpperInvariant().Split(" "c)(0)
-        Dim name = If(doc...<ID>.Value, doc...<REPORTNAME>.Value).Trim()
+        Dim request = If(doc...<TALLYREQUEST>.Value, "").Trim().ToUpperInvariant().Split(" "c)(0)
+        Dim name = If(If(doc...<ID>.Value, doc...<REPORTNAME>.Value), "").Trim()
         Dim companyName = If(doc...<SVCURRENTCOMPANY>.Value, ActiveCompany).Trim()
         Dim c As Company = Nothing
         If Not Companies.TryGetValue(companyName, c) Then Return LineError("Could not set 'SVCurrentCompany' to '" & companyName & "'")
