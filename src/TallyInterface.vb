@@ -155,12 +155,12 @@ Public Class TallyInterface
                 Next
                 Return lstCompanies
             End If
-            Return lstCompanies
+            Throw New Exception("Failed to retieve data from webservice.")
         Catch ex As Exception
-
+            ' Every failure, including an unreachable server, parse errors and an invalid licence,
+            ' is rethrown to the caller.
+            Throw
         End Try
-        ' Every failure, including parse errors and an invalid licence, ends here with the
-        ' companies collected so far, so this method never throws.
         Return lstCompanies
 
     End Function
@@ -867,8 +867,8 @@ Public Class TallyInterface
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function SearchVoucher(ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal VoucherDetails As Boolean = False) As List(Of Voucher)
-        ' This response object only records the error state inside the method. Callers get just
-        ' the list, which is empty or partial on any failure.
+        ' This response object only records the error state inside the method. Every failure is
+        ' rethrown to the caller.
         Dim VoucherResponse As New VoucherResponse
         Dim ResultVouchers As New List(Of Voucher)
         Try
@@ -905,12 +905,12 @@ Public Class TallyInterface
                     VoucherResponse.Status = False
                     VoucherResponse.ErrorMessage = "There is no response message from Tally."
                     VoucherResponse.FriendlyErrorMessage = MakeFriendlyErrorMessage(VoucherResponse.ErrorMessage)
+                    Throw New Exception(VoucherResponse.ErrorMessage)
                 Else
                     xmlDoc.LoadXml(sResponse)
                     ' Each voucher needs a REMOTEID attribute and DATE, VOUCHERNUMBER, REFERENCE,
                     ' NARRATION, GUID and ISCANCELLED children, and with VoucherDetails also the
-                    ' fields read below. If any is missing, the Catch below returns only the vouchers
-                    ' parsed before it.
+                    ' fields read below. If any is missing, the Catch below rethrows the error.
                     For Each VoucherNode As XmlNode In xmlDoc.SelectNodes("ENVELOPE/BODY/DATA/TALLYMESSAGE/VOUCHER")
                         Dim Voucher As New Voucher
                         Voucher.RemoteId = VoucherNode.Attributes("REMOTEID").InnerText
@@ -948,13 +948,13 @@ Public Class TallyInterface
                 VoucherResponse.Status = False
                 VoucherResponse.ErrorMessage = "Error occured while retrive data from Tally."
                 VoucherResponse.FriendlyErrorMessage = MakeFriendlyErrorMessage(VoucherResponse.ErrorMessage)
-                Return ResultVouchers
+                Throw New Exception(VoucherResponse.ErrorMessage)
             End If
         Catch ex As Exception
             VoucherResponse.Status = False
             VoucherResponse.ErrorMessage = "Error occured while retrive data from Tally." & ex.Message
             VoucherResponse.FriendlyErrorMessage = "Error occured while retrive data from Tally."
-            Return ResultVouchers
+            Throw
         End Try
     End Function
 
@@ -992,11 +992,11 @@ Public Class TallyInterface
             Case VoucherTypes.Contra
                 Return "Contra"
             Case VoucherTypes.CreditNote
-                Return "CreditNote"
+                Return "Credit Note"
             Case VoucherTypes.DebitNote
-                Return "DebitNote"
+                Return "Debit Note"
             Case VoucherTypes.DeliveryNote
-                Return "DeliveryNote"
+                Return "Delivery Note"
             Case VoucherTypes.Journal
                 Return "Journal"
             Case VoucherTypes.Payment

@@ -30,6 +30,11 @@ Public Class VoucherTests
         Dim altered = Tally.CreateVoucher(New List(Of Voucher) From {Receipt("V1", #4/2/2026#, "Acme & Sons", "City Bank", 600)})
         Assert.True(altered.Status)
         Assert.Equal({0, 1}, {altered.Created, altered.Altered})
+
+        Dim creditNote = Receipt("V3", #4/3/2026#, "Acme & Sons", "City Bank", 20)
+        creditNote.VoucherType = VoucherTypes.CreditNote
+        Dim noted = Tally.CreateVoucher(New List(Of Voucher) From {creditNote})
+        Assert.True(noted.Status, noted.ErrorMessage)
     End Sub
 
     <Fact>
@@ -55,6 +60,9 @@ Public Class VoucherTests
         Assert.Equal({"V1|2026-04-01|R-V1|Ref V1|Received from Acme & Sons|V1|False", "V2|2026-04-20|R-V2|Ref V2|Received from Acme & Sons|V2|False"},
                      found.Select(Function(v) String.Join("|", v.RemoteId, v.VoucherDate.ToString("yyyy-MM-dd"), v.VoucherNumber, v.ReferenceNumber, v.Narration, v.GUID, v.IsCancelled)))
         Assert.All(found, Sub(v) Assert.Empty(v.VoucherItems))
+
+        Server.Stop()
+        Assert.ThrowsAny(Of Exception)(Function() Search())
     End Sub
 
     <Fact>

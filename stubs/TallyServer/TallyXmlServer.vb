@@ -21,6 +21,12 @@ Public Class TallyXmlServer
         {"Stock-in-Hand", "Current Assets"}, {"Sundry Creditors", "Current Liabilities"},
         {"Sundry Debtors", "Current Assets"}, {"Unsecured Loans", "Loans (Liability)"}}
 
+    ' Tally's predefined voucher types.
+    Private Shared ReadOnly PredefinedVoucherTypes As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "Contra", "Credit Note", "Debit Note", "Delivery Note", "Journal", "Memorandum", "Payment", "Physical Stock",
+        "Purchase", "Purchase Order", "Receipt", "Receipt Note", "Rejections In", "Rejections Out",
+        "Reversing Journal", "Sales", "Sales Order", "Stock Journal"}
+
     ' The groups that a filter formula names as $$GroupX.
     Private Shared ReadOnly FormulaGroups As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
         {"Cash", "Cash-in-Hand"}, {"Bank", "Bank Accounts"}, {"BankOD", "Bank OD A/c"},
@@ -200,7 +206,8 @@ Public Class TallyXmlServer
         Return <ENVELOPE><BODY><DATA><COLLECTION><%= passing.Select(Function(l) New XElement(l)) %></COLLECTION></DATA></BODY></ENVELOPE>
     End Function
 
-    ' ACTION Create adds or alters a voucher; Cancel and Delete find it by REMOTEID or else GUID.
+    ' A VCHTYPE must be a predefined type. ACTION Create adds or alters a voucher; Cancel and Delete
+    ' find it by REMOTEID or else GUID.
     Private Function ImportVouchers(doc As XDocument, c As Company) As XElement
         Dim r As New ImportResult
         For Each voucher In doc...<VOUCHER>
@@ -209,7 +216,9 @@ Public Class TallyXmlServer
             Dim vchGuid = If(voucher.<GUID>.Value, "").Trim()
             Dim held = c.Vouchers.FirstOrDefault(Function(v) remoteId <> "" AndAlso v.@REMOTEID = remoteId)
             If held Is Nothing Then held = c.Vouchers.FirstOrDefault(Function(v) vchGuid <> "" AndAlso v.<GUID>.Value = vchGuid)
-            If action = "CREATE" Then
+            If Not PredefinedVoucherTypes.Contains(If(voucher.@VCHTYPE, "")) Then
+                r.Errors.Add("Voucher type '" & voucher.@VCHTYPE & "' does not exist!")
+            ElseIf action = "CREATE" Then
                 Dim unknown = voucher.<LEDGERENTRIES.LIST>.<LEDGERNAME>.Select(Function(n) n.Value).FirstOrDefault(Function(n) Not c.Ledgers.ContainsKey(n))
                 Dim total = voucher.<LEDGERENTRIES.LIST>.<AMOUNT>.Sum(Function(a) Val(a.Value))
                 If unknown IsNot Nothing Then
