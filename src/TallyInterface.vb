@@ -118,8 +118,6 @@ Public Class TallyInterface
             Dim sRequestData As New StringBuilder
             Dim sResponse As String = ""
             Dim xmlDoc As New XmlDocument
-            Dim ResponseLedgers As New List(Of Ledger)
-            Dim TallyResponsexml As String = ""
 
             ' Every method that checks this flag refuses to run until a key accepted by
             ' ValidateAuthId has been set.
@@ -333,9 +331,6 @@ Public Class TallyInterface
             Dim sRequestData As New StringBuilder
             Dim sResponse As String = ""
             Dim xmlDoc As New XmlDocument
-            Dim sRequest As String
-            Dim ResponseLedgers As New List(Of Ledger)
-            Dim TallyResponsexml As String = ""
             sRequestData.Append("<ENVELOPE>                                               " & _
                             "  <HEADER>                                                 " & _
                             "    <TALLYREQUEST>Import Data</TALLYREQUEST>               " & _
@@ -461,10 +456,8 @@ Public Class TallyInterface
     ''' <remarks></remarks>
     Public Function GetAllLedgersFromXml(ByVal tallyXml As String) As List(Of Ledger)
         Try
-            Dim sResponse As String = ""
             Dim xmlDoc As New XmlDocument
             Dim ListLedgers As New List(Of Ledger)
-            Dim sRequest As String
 
             ' This works on XML the caller already has and makes no request, so no connection or
             ' licence check is involved.
@@ -616,9 +609,6 @@ Public Class TallyInterface
             Dim sRequestData As New StringBuilder
             Dim sResponse As String = ""
             Dim xmlDoc As New XmlDocument
-            Dim sRequest As String
-            Dim ResponseLedgers As New List(Of Ledger)
-            Dim TallyResponsexml As String = ""
 
             If Not _AuthIdValidated Then Throw New Exception("Invalid Authentication ID")
 
@@ -781,8 +771,6 @@ Public Class TallyInterface
             Dim sRequestData As New StringBuilder
             Dim sResponse As String = ""
             Dim xmlDoc As New XmlDocument
-            Dim ResponseLedgers As New List(Of Ledger)
-            Dim TallyResponsexml As String = ""
 
             If Not _AuthIdValidated Then Throw New Exception("Invalid Authentication ID")
 
@@ -875,8 +863,6 @@ Public Class TallyInterface
             Dim sRequestData As New StringBuilder
             Dim sResponse As String = ""
             Dim xmlDoc As New XmlDocument
-            Dim ResponseLedgers As New List(Of Ledger)
-            Dim TallyResponsexml As String = ""
 
             If Not _AuthIdValidated Then Throw New Exception("Invalid Authentication ID")
             sRequestData.Clear()
