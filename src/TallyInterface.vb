@@ -147,9 +147,7 @@ Public Class TallyInterface
                 End If
                 xmlDoc.LoadXml(sResponse)
                 For Each NodeCompany As XmlNode In xmlDoc.SelectNodes("ENVELOPE/COMPANYNAME.LIST/COMPANYNAME")
-                    Dim CompanyName As String
-                    CompanyName = NodeCompany.InnerText
-                    lstCompanies.Add(CompanyName)
+                    lstCompanies.Add(NodeCompany.InnerText)
                 Next
                 Return lstCompanies
             End If
@@ -159,7 +157,6 @@ Public Class TallyInterface
             ' is rethrown to the caller.
             Throw
         End Try
-        Return lstCompanies
 
     End Function
 
@@ -855,9 +852,7 @@ Public Class TallyInterface
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function SearchVoucher(ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal VoucherDetails As Boolean = False) As List(Of Voucher)
-        ' This response object only records the error state inside the method. Every failure is
-        ' rethrown to the caller.
-        Dim VoucherResponse As New VoucherResponse
+        ' Every failure is rethrown to the caller.
         Dim ResultVouchers As New List(Of Voucher)
         Try
             Dim sRequestData As New StringBuilder
@@ -865,7 +860,6 @@ Public Class TallyInterface
             Dim xmlDoc As New XmlDocument
 
             If Not _AuthIdValidated Then Throw New Exception("Invalid Authentication ID")
-            sRequestData.Clear()
             sRequestData.Append("<ENVELOPE>                                                                 " & _
                                 "<HEADER>                                                                   " & _
                                 "<VERSION>1</VERSION>                                                       " & _
@@ -888,10 +882,7 @@ Public Class TallyInterface
 
             If SendDataToTally(sRequestData.ToString(), sResponse) Then
                 If (sResponse = "") Then
-                    VoucherResponse.Status = False
-                    VoucherResponse.ErrorMessage = "There is no response message from Tally."
-                    VoucherResponse.FriendlyErrorMessage = MakeFriendlyErrorMessage(VoucherResponse.ErrorMessage)
-                    Throw New Exception(VoucherResponse.ErrorMessage)
+                    Throw New Exception("There is no response message from Tally.")
                 Else
                     xmlDoc.LoadXml(sResponse)
                     ' Each voucher needs a REMOTEID attribute and DATE, VOUCHERNUMBER, REFERENCE,
@@ -909,7 +900,7 @@ Public Class TallyInterface
                         Voucher.Narration = VoucherNode.SelectSingleNode("NARRATION").InnerText
                         Voucher.GUID = VoucherNode.SelectSingleNode("GUID").InnerText
                         ' Only the exact text "Yes" marks a voucher as cancelled.
-                        Voucher.IsCancelled = IIf(VoucherNode.SelectSingleNode("ISCANCELLED").InnerText = "Yes", True, False)
+                        Voucher.IsCancelled = (VoucherNode.SelectSingleNode("ISCANCELLED").InnerText = "Yes")
                         If VoucherDetails Then
                             Voucher.VoucherTypeName = VoucherNode.SelectSingleNode("VOUCHERTYPENAME").InnerText
                             Voucher.PartyName = VoucherNode.SelectSingleNode("PARTYLEDGERNAME").InnerText
@@ -931,15 +922,9 @@ Public Class TallyInterface
                 End If
                 Return ResultVouchers
             Else
-                VoucherResponse.Status = False
-                VoucherResponse.ErrorMessage = "Error occured while retrive data from Tally."
-                VoucherResponse.FriendlyErrorMessage = MakeFriendlyErrorMessage(VoucherResponse.ErrorMessage)
-                Throw New Exception(VoucherResponse.ErrorMessage)
+                Throw New Exception("Error occured while retrive data from Tally.")
             End If
         Catch ex As Exception
-            VoucherResponse.Status = False
-            VoucherResponse.ErrorMessage = "Error occured while retrive data from Tally." & ex.Message
-            VoucherResponse.FriendlyErrorMessage = "Error occured while retrive data from Tally."
             Throw
         End Try
     End Function
@@ -1102,8 +1087,7 @@ Public Class TallyInterface
             mStream.Position = 0
 
             Dim sReader As New StreamReader(mStream)
-            Dim formattedXML As String = sReader.ReadToEnd()
-            result = formattedXML
+            result = sReader.ReadToEnd()
         Catch e As XmlException
         End Try
         mStream.Close()
