@@ -298,13 +298,13 @@ Public Class TallyInterface
                 xmlDoc.LoadXml(sResponse)
                 ' This request is the same "List of Accounts" export used for ledgers. Only the
                 ' GROUP nodes are read from it.
-                For Each LedgerNode As XmlNode In xmlDoc.SelectNodes("ENVELOPE/BODY/IMPORTDATA/REQUESTDATA/TALLYMESSAGE/GROUP")
-                    Dim Ledger As New LedgerGroup
-                    Ledger.GroupName = LedgerNode.Attributes("NAME").InnerText
+                For Each GroupNode As XmlNode In xmlDoc.SelectNodes("ENVELOPE/BODY/IMPORTDATA/REQUESTDATA/TALLYMESSAGE/GROUP")
+                    Dim Group As New LedgerGroup
+                    Group.GroupName = GroupNode.Attributes("NAME").InnerText
                     ' Every group node must have a PARENT child. A missing one throws, and the
                     ' exception is rethrown to the caller.
-                    Ledger.ParentGroupName = LedgerNode.SelectSingleNode("PARENT").InnerText
-                    result.Add(Ledger)
+                    Group.ParentGroupName = GroupNode.SelectSingleNode("PARENT").InnerText
+                    result.Add(Group)
                 Next
                 Return result
             Else
